@@ -1,0 +1,26 @@
+Partial Class ProdigyWebBrowser
+    Inherits Form
+
+    Private ReadOnly titleHistory As New ComboBox()
+    Private ReadOnly urlHistory As New ComboBox()
+    Private ReadOnly browser As New WebBrowser()
+    Private ReadOnly legacyMenu As New MenuStrip()
+    Private ReadOnly toolBar As New ToolStrip()
+    Private ReadOnly stopButton As New ToolStripButton("Stop")
+    Private ReadOnly backButton As New ToolStripButton("Back")
+    Private ReadOnly forwardButton As New ToolStripButton("Forward")
+    Private ReadOnly homeButton As New ToolStripButton("Home")
+    Private ReadOnly hotListButton As New ToolStripButton("HotList")
+    Private ReadOnly saveButton As New ToolStripButton("Save")
+    Private ReadOnly reloadButton As New ToolStripButton("Reload")
+    Private ReadOnly loadImagesButton As New ToolStripButton("Load Images")
+    Private ReadOnly statusStrip As New StatusStrip()
+    Private ReadOnly statusLabel As New ToolStripStatusLabel("Ready")
+    Private ReadOnly pageHost As New Panel()
+    Private ReadOnly chromeHost As New Panel()
+    Private ReadOnly titlePanel As New Panel()
+    Private ReadOnly urlPanel As New Panel()
+    Private ReadOnly titleLabel As New Label()
+    Private ReadOnly urlLabel As New Label()
+    Private ReadOnly logoPanel As New Panel()
+End Class
