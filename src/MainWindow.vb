@@ -360,7 +360,7 @@ Public Class MainWindow
                 .WorkingDirectory = IO.Path.GetDirectoryName(scriptPath)
             }
 
-            Dim process = Process.Start(startInfo)
+            Dim process As Process = Process.Start(startInfo)
             ' Success means the process started and had not already exited. A script that dies
             ' immediately counts as failure. Any start error, such as python missing from PATH,
             ' also returns False.

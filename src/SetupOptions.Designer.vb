@@ -1,0 +1,28 @@
+Partial Public Class SetupOptions
+    Inherits Form
+
+    Private ReadOnly profileGroup As New GroupBox()
+    Private ReadOnly cityStateBox As New TextBox()
+    Private ReadOnly interestsBox As New TextBox()
+    Private ReadOnly optionsGroup As New GroupBox()
+    Private ReadOnly allowInstantMessagesCheckBox As New CheckBox()
+    Private ReadOnly notifyRoomEntryCheckBox As New CheckBox()
+    Private ReadOnly notifyRoomDepartureCheckBox As New CheckBox()
+    Private ReadOnly allowSoundsCheckBox As New CheckBox()
+    Private ReadOnly soundVoiceBox As New ComboBox()
+    Private ReadOnly doublespaceCheckBox As New CheckBox()
+    Private ReadOnly clearChatCheckBox As New CheckBox()
+    Private ReadOnly largeChatWindowCheckBox As New CheckBox()
+    Private ReadOnly showIMAlertCheckBox As New CheckBox()
+    Private ReadOnly playIMAlertSoundCheckBox As New CheckBox()
+    Private ReadOnly nicknameGroup As New GroupBox()
+    Private ReadOnly nicknameBox As New TextBox()
+    Private ReadOnly changeNicknameButton As New Button()
+    Private ReadOnly serverGroup As New GroupBox()
+    Private ReadOnly useProductionServerCheckBox As New CheckBox()
+    Private ReadOnly serverHostBox As New TextBox()
+    Private ReadOnly serverPortBox As New TextBox()
+    Private ReadOnly useTlsCheckBox As New CheckBox()
+    Private ReadOnly saveButton As New Button()
+    Private ReadOnly cancelButtonControl As New Button()
+End Class
