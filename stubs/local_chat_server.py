@@ -246,7 +246,11 @@ def main():
     parser.add_argument("--port", type=int, default=int(os.environ.get("PRODIGY_SERVER_PORT") or 7000))
     parser.add_argument("--admin", action="append", default=[], metavar="NAME", help="an ID that may moderate")
     args = parser.parse_args()
-    with Server(("127.0.0.1", args.port), Connection) as server:
+    try:
+        server = Server(("127.0.0.1", args.port), Connection)
+    except OSError as error:
+        raise SystemExit("Stand-in chat service: 127.0.0.1:%d is taken (%s)" % (args.port, error.strerror))
+    with server:
         server.service = ChatService(args.admin)
         print("Stand-in chat service listening on 127.0.0.1:%d" % args.port, flush=True)
         server.serve_forever()
