@@ -101,6 +101,21 @@ Public Class ChatWindowTests
     End Sub
 
     <Fact>
+    Public Sub TheLayoutFollowsTheSessionAndTheMiniWindowReturnsWhereItWasMoved()
+        Dim chat As ChatWindow = JoinRoom("Lobby", "Anything")
+        chat.Location = New Point(40, 60)
+
+        Main.CurrentSession.UseLargeChatWindow = True
+        chat.PrepareWindowForDisplay()
+        Assert.Equal(New Size(760, 520), chat.ClientSize)
+
+        Main.CurrentSession.UseLargeChatWindow = False
+        chat.PrepareWindowForDisplay()
+        Assert.Equal(New Size(480, 340), chat.ClientSize)
+        Assert.Equal(New Point(40, 60), chat.Location)
+    End Sub
+
+    <Fact>
     Public Sub ClosingTheWindowLeavesTheRoom()
         Dim chat As ChatWindow = JoinRoom("Lobby", "Anything")
 
