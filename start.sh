@@ -10,7 +10,7 @@ port=${PRODIGY_SERVER_PORT:-7000}
 python3 "$out/local_chat_server.py" --port "$port" &
 server=$!
 trap 'kill $server 2>/dev/null || true' EXIT
-export PRODIGY_DEFAULT_SERVER_HOST=127.0.0.1 PRODIGY_DEFAULT_SERVER_TLS=0 PRODIGY_DEFAULT_SERVER_PORT="$port" MONO_IOMAP=all
+export PRODIGY_DEFAULT_SERVER_HOST=127.0.0.1 PRODIGY_DEFAULT_SERVER_TLS=0 PRODIGY_DEFAULT_SERVER_PORT="$port"
 if [ -n "$DISPLAY" ]; then
     mono "$out/ProdigyCommunicatorRebuild.exe" "$@"
 else
