@@ -126,27 +126,18 @@ Partial Public Class ChatWindow
 
     Public Sub AddRoomMember(ByVal memberName As String)
         Dim name As String = If(memberName, String.Empty).Trim()
-        If name.Length = 0 OrElse FindRoomMember(name) >= 0 Then Exit Sub
+        If name.Length = 0 OrElse memberListBox.FindStringExact(name) >= 0 Then Exit Sub
 
         memberListBox.Items.Add(name)
     End Sub
 
     Public Sub RemoveRoomMember(ByVal memberName As String)
-        Dim index As Integer = FindRoomMember(If(memberName, String.Empty).Trim())
+        ' FindStringExact ignores case, as the server's names do.
+        Dim index As Integer = memberListBox.FindStringExact(If(memberName, String.Empty).Trim())
         If index >= 0 Then
             memberListBox.Items.RemoveAt(index)
         End If
     End Sub
-
-    Private Function FindRoomMember(ByVal memberName As String) As Integer
-        For index = 0 To memberListBox.Items.Count - 1
-            If CStr(memberListBox.Items(index)).Equals(memberName, StringComparison.CurrentCultureIgnoreCase) Then
-                Return index
-            End If
-        Next
-
-        Return -1
-    End Function
 
     Public Sub ReceiveChatMessage(ByVal sender As String, ByVal text As String)
         ' A cue such as "{s ding}" is taken out of the line and played instead of shown.

@@ -150,7 +150,6 @@ Partial Public Class IMCenter
         conversation.ConversationText &= CurrentSession.CurrentNickName & ": " & text & Environment.NewLine
         messageEntryBox.Clear()
         SelectConversation(recipient)
-        ShowSelectedConversation()
     End Sub
 
     Private Sub IMCenter_Activated(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Activated

@@ -50,10 +50,10 @@ Partial Public Class IncomingInstantMessage
         Dim senderName As String = If(sender, String.Empty).Trim()
         If senderName.Length = 0 Then Exit Sub
 
-        If Not senderListBox.Items.Cast(Of String)().Any(Function(entry) entry.Equals(senderName, StringComparison.CurrentCultureIgnoreCase)) Then
-            senderListBox.Items.Add(senderName)
-        End If
-        senderListBox.SelectedItem = senderListBox.Items.Cast(Of String)().First(Function(entry) entry.Equals(senderName, StringComparison.CurrentCultureIgnoreCase))
+        ' FindStringExact ignores case, so a sender is listed once however the name is written.
+        Dim index As Integer = senderListBox.FindStringExact(senderName)
+        If index < 0 Then index = senderListBox.Items.Add(senderName)
+        senderListBox.SelectedIndex = index
 
         If TheMainWindow.Preferences.PlayInstantMessageAlertSound Then
             SoundHelper.PlayNamedSound(CurrentSession, "imalert")

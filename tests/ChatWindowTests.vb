@@ -14,7 +14,7 @@ Public Class ChatWindowTests
         Dim chat As ChatWindow = JoinRoom("Lobby", "Anything")
         Assert.Contains("Lobby / Anything", chat.Text)
 
-        Server.Send("CHAT|NAMES|0|0|alice,bob", "CHAT|ENTER|carol|0|carol has entered the room.", "CHAT|LEAVE|bob|0|bob has left the room.",
+        Server.Send("CHAT|NAMES|0|0|alice,bob", "CHAT|ENTER|carol|0|carol has entered the room.", "CHAT|LEAVE|Bob|0|bob has left the room.",
                     "CHAT|FROM|carol|0|hello {s ding} all", "CHAT|NOTICE|0|0|Quiet hours start soon")
         WaitUntil(Function() Transcript(chat).Contains("Quiet hours"), "the notice")
 
