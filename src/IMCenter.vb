@@ -63,10 +63,12 @@ Partial Public Class IMCenter
     End Property
 
     ''' <summary>
-    ''' Lists the session's conversations again, keeping the selected one selected.
+    ''' Lists the session's conversations again, keeping the selected one selected; "Send to" is
+    ''' left alone, as only the member's own choice changes it.
     ''' </summary>
     Private Sub RefreshConversationList()
         Dim selectedName As String = SelectedConversationName
+        RemoveHandler conversationListBox.SelectedIndexChanged, AddressOf ConversationListBox_SelectedIndexChanged
         conversationListBox.BeginUpdate()
         conversationListBox.Items.Clear()
         For Each conversationWith In CurrentSession.InstantMessages.Keys
@@ -76,6 +78,7 @@ Partial Public Class IMCenter
             End If
         Next
         conversationListBox.EndUpdate()
+        AddHandler conversationListBox.SelectedIndexChanged, AddressOf ConversationListBox_SelectedIndexChanged
         ShowSelectedConversation()
     End Sub
 

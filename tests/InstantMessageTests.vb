@@ -37,6 +37,21 @@ Public Class InstantMessageTests
     End Sub
 
     <Fact>
+    Public Sub AnIncomingImLeavesTheTypedRecipientAlone()
+        SignIn()
+        Main.OpenInstantMessageCenter("bob")
+        Dim center As IMCenter = WindowPointers.IMCenter
+        Part(Of TextBox)(center, "sendToBox").Text = "carol"
+
+        Server.Send("IMSG|FROM|bob|0|still there?")
+        WaitUntil(Function() Part(Of TextBox)(center, "conversationTextBox").Text.Contains("still there?"), "bob's IM")
+        Part(Of TextBox)(center, "messageEntryBox").Text = "meant for carol"
+        Click(center, "sendButton")
+
+        Server.WaitForLine("IMSG|SEND|carol|0|meant for carol")
+    End Sub
+
+    <Fact>
     Public Sub ImsDisabledInTheSessionOpenNothing()
         SignIn()
         Main.CurrentSession.AllowInstantMessages = False
