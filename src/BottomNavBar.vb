@@ -13,6 +13,8 @@ Public Class BottomNavBar
     Private Const RightStatusWidth As Integer = 82
 
     Private ReadOnly itemsPanel As FlowLayoutPanel
+    ' One font for measuring captions and for every button, kept for the life of the process.
+    Private Shared ReadOnly NavFont As New Font("Microsoft Sans Serif", 8.25F)
 
     Public Sub New()
         ' Owner drawing with double buffering keeps the border in OnPaint flicker-free, and
@@ -94,7 +96,7 @@ Public Class BottomNavBar
                                 Color.FromArgb(64, 64, 64), 1, ButtonBorderStyle.Solid)
     End Sub
 
-    Private Shared Function CreateNavButton(width As Integer, text As String) As Button
+    Private Shared Function CreateNavButton(width As Integer, text As String) As NavButton
         Return New NavButton() With {
             .Text = text,
             .Width = width,
@@ -107,7 +109,7 @@ Public Class BottomNavBar
     Private Shared Function GetButtonWidth(caption As String) As Integer
         ' Adds 8 px of padding to the measured text and never returns less than 28, so every
         ' button has room for its inset text.
-        Return Math.Max(28, TextRenderer.MeasureText(caption, New Font("Microsoft Sans Serif", 8.25F)).Width + 8)
+        Return Math.Max(28, TextRenderer.MeasureText(caption, NavFont).Width + 8)
     End Function
 
     Private Sub PaintLeftStrip(sender As Object, e As PaintEventArgs)
@@ -126,9 +128,9 @@ Public Class BottomNavBar
         Dim btn As Button = CType(sender, Button)
         Dim midY As Integer = btn.ClientRectangle.Height \ 2
         Dim points = {
-            New Point(9, midY),
-            New Point(19, midY - 6),
-            New Point(19, midY + 6)
+            New Point(19, midY),
+            New Point(9, midY - 6),
+            New Point(9, midY + 6)
         }
         e.Graphics.FillPolygon(Brushes.LightGray, points)
         e.Graphics.DrawPolygon(Pens.Gray, points)
@@ -152,11 +154,16 @@ Public Class BottomNavBar
 
         Private isPressed As Boolean
 
+        ' OnPaint below skips Button's own painting, which is what raises Control.Paint, so this
+        ' event takes its place: it is raised after the face is drawn, for overlays such as the
+        ' forward arrow.
+        Public Shadows Event Paint As PaintEventHandler
+
         Public Sub New()
             FlatStyle = FlatStyle.Flat
             FlatAppearance.BorderSize = 0
             BackColor = Color.FromArgb(192, 192, 192)
-            Font = New Font("Microsoft Sans Serif", 8.25F, FontStyle.Regular)
+            Font = NavFont
             SetStyle(ControlStyles.AllPaintingInWmPaint Or
                      ControlStyles.OptimizedDoubleBuffer Or
                      ControlStyles.ResizeRedraw Or
@@ -192,6 +199,7 @@ Public Class BottomNavBar
             If Text.Length > 0 Then
                 TextRenderer.DrawText(pevent.Graphics, Text, Font, rect, Color.Black, TextFormatFlags.HorizontalCenter Or TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter)
             End If
+            RaiseEvent Paint(Me, pevent)
         End Sub
     End Class
 End Class

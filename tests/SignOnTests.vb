@@ -81,8 +81,18 @@ Public Class SignOnTests
     <Fact>
     Public Sub ThePreviewWindowHoldsTheNavigationBar()
         Using preview As New Win95Preview()
-            Assert.Single(preview.Controls.OfType(Of BottomNavBar)())
+            Dim bar As BottomNavBar = preview.Controls.OfType(Of BottomNavBar)().Single()
             Assert.Contains("Preview", preview.Text)
+
+            ' The forward button has no caption: the bar draws its arrow, pointing right, over the face.
+            Dim forward As Button = bar.Controls.OfType(Of Button)().Single(Function(button) button.Text = "")
+            Using face As New Bitmap(forward.Width, forward.Height), canvas As Graphics = Graphics.FromImage(face)
+                forward.GetType().GetMethod("OnPaint", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                    Invoke(forward, {New PaintEventArgs(canvas, forward.ClientRectangle)})
+                Dim midY As Integer = forward.Height \ 2
+                Assert.Equal(Color.LightGray.ToArgb(), face.GetPixel(11, midY - 3).ToArgb())
+                Assert.NotEqual(Color.LightGray.ToArgb(), face.GetPixel(17, midY - 3).ToArgb())
+            End Using
         End Using
     End Sub
 End Class
