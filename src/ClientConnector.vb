@@ -89,6 +89,9 @@ Public Class ClientConnector
     End Property
 
     Public Function Connect() As Boolean
+        ' A connector released by a failed attempt may connect again, and must then be released
+        ' again by Dispose.
+        disposedValue = False
         Try
             client = New TcpClient()
             client.Connect(hostName, portNumber)

@@ -34,6 +34,10 @@ Public NotInheritable Class UpdateService
         If info Is Nothing OrElse String.IsNullOrWhiteSpace(info.InstallerUrl) Then
             Return "The update server did not provide a valid installer download URL."
         End If
+        ' The installer is run once downloaded, so it is only fetched over HTTPS.
+        If Not info.InstallerUrl.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then
+            Return "The update server did not provide an HTTPS installer download URL."
+        End If
 
         Try
             Dim tempDirectory = Path.Combine(Path.GetTempPath(), "ProdigyCommunicatorRebuild")

@@ -55,6 +55,18 @@ Public Class ServiceTests
         Dim connector As New ClientConnector("127.0.0.1", port, False)
         Assert.False(connector.Connect())
         Assert.False(connector.IsConnected)
+
+        ' Once something listens, the same connector connects, and Dispose still closes it.
+        Dim closed As New ManualResetEventSlim()
+        AddHandler connector.ConnectionClosed, Sub() closed.Set()
+        listener = New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Assert.True(connector.Connect())
+        Using peer As TcpClient = listener.AcceptTcpClient()
+            connector.Dispose()
+            Assert.True(closed.Wait(5000))
+        End Using
+        listener.Stop()
     End Sub
 
     <Theory>
@@ -71,6 +83,24 @@ Public Class ServiceTests
 
             Assert.Equal(expectUpdate, info.UpdateAvailable)
             Assert.Equal(If(expectVersion Is Nothing, Nothing, expectVersion.Replace("CURRENT", current)), info.LatestVersion?.ToString())
+        Finally
+            Environment.SetEnvironmentVariable("PRODIGY_UPDATE_MANIFEST_URL", Nothing)
+        End Try
+    End Function
+
+    <Fact>
+    Public Async Function AnInstallerNotOfferedOverHttpsIsNeitherFetchedNorRun() As Task
+        Dim offered As String = IO.Path.GetTempFileName()
+        Dim manifestPath As String = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(manifestPath, "{""latest_version"":""98.7.6.5"",""installer_url"":""" & New Uri(offered).AbsoluteUri & """}")
+        Dim installerPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "ProdigyCommunicatorRebuild", "ProdigyCommunicatorSetup-98.7.6.5.exe")
+        If IO.File.Exists(installerPath) Then IO.File.Delete(installerPath)
+        Environment.SetEnvironmentVariable("PRODIGY_UPDATE_MANIFEST_URL", New Uri(manifestPath).AbsoluteUri)
+        Try
+            Dim info As ClientUpdateInfo = Await UpdateService.CheckForUpdatesAsync()
+
+            Assert.Contains("HTTPS", UpdateService.DownloadAndLaunchInstaller(info))
+            Assert.False(IO.File.Exists(installerPath))
         Finally
             Environment.SetEnvironmentVariable("PRODIGY_UPDATE_MANIFEST_URL", Nothing)
         End Try
