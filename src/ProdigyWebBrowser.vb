@@ -135,7 +135,7 @@ Public Class ProdigyWebBrowser
 
             For Each entry As WaybackPageEntry In Me.allPages
                 If String.IsNullOrWhiteSpace(loweredFilter) OrElse
-                   entry.original_url.IndexOf(loweredFilter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                   If(entry.original_url, String.Empty).IndexOf(loweredFilter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse
                    entry.archive_url.IndexOf(loweredFilter, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     Me.resultsList.Items.Add(entry)
                 End If
@@ -658,8 +658,9 @@ Public Class ProdigyWebBrowser
     End Sub
 
     Private Sub Browser_DocumentCompleted(ByVal sender As Object, ByVal e As WebBrowserDocumentCompletedEventArgs)
-        ' Without a URL there is nothing to record in history.
-        If e.Url Is Nothing Then
+        ' Without a URL there is nothing to record in history. A frame's document, or the blank
+        ' document behind the local fallback page, leaves the URL box and history alone.
+        If e.Url Is Nothing OrElse e.Url <> Me.browser.Url OrElse e.Url.AbsoluteUri = "about:blank" Then
             Return
         End If
 
