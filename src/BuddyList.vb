@@ -275,9 +275,11 @@ Partial Public Class BuddyList
         Dim taskbarHeight As Integer = GetBottomTaskbarHeight(targetScreen)
         Dim taskbarTop As Integer = GetBottomTaskbarTop(targetScreen)
 
-        ' Same side-docked taskbar case as in GetBottomDockY.
+        ' Same side-docked taskbar case as in GetBottomDockY. Its height is the full screen's, so
+        ' it adds no gap.
         If taskbarTop <= targetScreen.Bounds.Top Then
             taskbarTop = targetScreen.WorkingArea.Bottom
+            taskbarHeight = 0
         End If
 
         Dim xPos As Integer = Math.Min(targetScreen.WorkingArea.Right - Me.Width - 10,
@@ -509,12 +511,14 @@ Partial Public Class BuddyList
                 e.Graphics.FillRectangle(maskBrush, headerRect)
             End Using
 
-            TextRenderer.DrawText(e.Graphics,
-                                  entry.DisplayText,
-                                  New Font(buddyListBox.Font, FontStyle.Bold),
-                                  headerRect,
-                                  Color.Black,
-                                  TextFormatFlags.VerticalCenter)
+            Using headerFont As New Font(buddyListBox.Font, FontStyle.Bold)
+                TextRenderer.DrawText(e.Graphics,
+                                      entry.DisplayText,
+                                      headerFont,
+                                      headerRect,
+                                      Color.Black,
+                                      TextFormatFlags.VerticalCenter)
+            End Using
             Exit Sub
         End If
 
