@@ -111,22 +111,22 @@ Partial Public Class BuddyList
         buddyHost.Controls.Add(buddyListBox)
 
         addButton.Location = New Point(10, 272)
-        addButton.Size = New Size(92, SnapDistance)
+        addButton.Size = New Size(92, 28)
         addButton.Text = "Add Buddy"
         addButton.UseVisualStyleBackColor = True
 
         imButton.Location = New Point(112, 272)
-        imButton.Size = New Size(92, SnapDistance)
+        imButton.Size = New Size(92, 28)
         imButton.Text = "Instant Msg"
         imButton.UseVisualStyleBackColor = True
 
         removeButton.Location = New Point(10, 304)
-        removeButton.Size = New Size(92, SnapDistance)
+        removeButton.Size = New Size(92, 28)
         removeButton.Text = "Remove"
         removeButton.UseVisualStyleBackColor = True
 
         closeButton.Location = New Point(112, 304)
-        closeButton.Size = New Size(92, SnapDistance)
+        closeButton.Size = New Size(92, 28)
         closeButton.Text = "Close"
         closeButton.UseVisualStyleBackColor = True
 
