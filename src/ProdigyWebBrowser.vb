@@ -129,14 +129,14 @@ Public Class ProdigyWebBrowser
         ''' its original_url or archive_url contains the trimmed text, ignoring case.
         ''' </summary>
         Private Sub ApplyFilter(ByVal filterText As String)
-            Dim loweredFilter As String = filterText.Trim()
+            Dim trimmedFilter As String = filterText.Trim()
             Me.resultsList.BeginUpdate()
             Me.resultsList.Items.Clear()
 
             For Each entry As WaybackPageEntry In Me.allPages
-                If String.IsNullOrWhiteSpace(loweredFilter) OrElse
-                   If(entry.original_url, String.Empty).IndexOf(loweredFilter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                   entry.archive_url.IndexOf(loweredFilter, StringComparison.OrdinalIgnoreCase) >= 0 Then
+                If String.IsNullOrWhiteSpace(trimmedFilter) OrElse
+                   If(entry.original_url, String.Empty).IndexOf(trimmedFilter, StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                   entry.archive_url.IndexOf(trimmedFilter, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     Me.resultsList.Items.Add(entry)
                 End If
             Next
